@@ -1,0 +1,202 @@
+Option Explicit On
+
+Imports System.Data
+Imports System.ComponentModel
+
+Public NotInheritable Class Query
+
+    Public Enum ResultSetType
+        DataReader = 1
+        DataSet = 2
+    End Enum
+
+    Public Enum ProviderType
+        ODBCNET = 1
+        dbProvider = 2
+        MySQLDirect = 3
+    End Enum
+
+    ''' <summary>
+    ''' Set the public fields, call FillResults, then check StatusMessage, which is empty on
+    ''' success.
+    ''' </summary>
+    Protected Class ParitionedQueryClass
+        Public ProviderKind As ProviderType
+        Public SourceQuery As String
+        Public PrimaryConnectionString As String
+        Public SecondaryConnectionString As String
+        Public TableName As String
+        Public CommandTimeout As Int32
+        Public StatusMessage As String
+        Public Sub FillResults()
+            Dim sProviderNETAssembly As Reflection.Assembly
+            Dim clsLocalConn As IDbConnection
+            Dim clsRemoteConn As IDbConnection
+            Dim clsLocalCmd As IDbCommand
+            Dim clsRemoteCmd As IDbCommand
+            Dim clsReader As IDataReader
+            ' Declared Object so provider-specific members such as Fill and Update are called by
+            ' late binding.
+            Dim clsDataAdapter As Object
+            Dim clsCmdBuilder As Object
+            Dim sFields() As String
+            Dim sArgs() As String
+            Dim clsLocalDataSet As New DataSet
+            Dim clsLocalDataRow As DataRow
+            Dim nField As Integer
+            ' One-element array used as the constructor argument list for the command builder.
+            Dim clsAdapters(0) As IDbDataAdapter
+            Try
+                ' Any other ProviderKind leaves the connections Nothing, so the first use below
+                ' fails and the Catch block sets the status text.
+                Select Case ProviderKind
+                    Case ProviderType.ODBCNET
+                        sProviderNETAssembly = Reflection.Assembly.Load("Microsoft.Data.Odbc")
+                        clsLocalConn = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcConnection")
+                        clsLocalCmd = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
+                        clsRemoteConn = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcConnection")
+                        clsRemoteCmd = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
+                    Case ProviderType.dbProvider
+                        sProviderNETAssembly = Reflection.Assembly.Load("dbProvider")
+                        clsLocalConn = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlConnection")
+                        clsLocalCmd = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                        clsRemoteConn = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlConnection")
+                        clsRemoteCmd = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                    Case ProviderType.MySQLDirect
+                        sProviderNETAssembly = Reflection.Assembly.Load("CoreLab.MySql")
+                        clsLocalConn = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlConnection")
+                        clsLocalCmd = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
+                        clsRemoteConn = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlConnection")
+                        clsRemoteCmd = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
+                End Select
+                'Remote source
+                clsRemoteConn.ConnectionString = PrimaryConnectionString
+                ' The source is opened before the target, so a source failure ends the run before
+                ' the target is touched.
+                clsRemoteConn.Open()
+                clsRemoteCmd.Connection = clsRemoteConn
+                ' The same timeout applies to both the source and the target commands.
+                clsRemoteCmd.CommandTimeout = CommandTimeout
+                'Local target
+                clsLocalConn.ConnectionString = SecondaryConnectionString
+                clsLocalConn.Open()
+                clsLocalCmd.Connection = clsLocalConn
+                clsLocalCmd.CommandTimeout = CommandTimeout
+                'execute remote query
+                clsRemoteCmd.CommandText = SourceQuery
+                clsReader = clsRemoteCmd.ExecuteReader()
+                'read one record to initialize schema
+                If clsReader.Read Then
+                    'create DataAdapter, CommandBuilder and DataSet shortcut
+                    Select Case ProviderKind
+                        Case ProviderType.ODBCNET
+                            clsDataAdapter = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcDataAdapter")
+                            clsDataAdapter.SelectCommand = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
+                            ' WHERE 0=1 returns no rows but loads the target table's columns into
+                            ' the DataSet, so Tables(0) has the target's layout.
+                            clsDataAdapter.SelectCommand.CommandText = "SELECT * FROM " & TableName & " WHERE 0=1"
+                            clsDataAdapter.SelectCommand.Connection = clsLocalConn
+                            'load the data adapter from source table
+                            clsDataAdapter.Fill(clsLocalDataSet, TableName)
+                            'create command builder
+                            clsCmdBuilder = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommandBuilder")
+                            ' The builder must stay attached to the adapter until the last Update,
+                            ' since it supplies the INSERT command.
+                            clsCmdBuilder.DataAdapter = clsDataAdapter
+
+                        Case ProviderType.dbProvider
+
+                            'create list of fields and variables to be able to insert hard coded data
+                            ReDim sFields(clsReader.FieldCount - 1)
+                            ReDim sArgs(clsReader.FieldCount - 1)
+                            For nField = 0 To clsReader.FieldCount - 1
+                                'use quoted names
+                                sFields(nField) = "`" & clsReader.GetName(nField) & "`"
+                                'create fixed length placeholder names version
+                                'not necesary, but the kind of thing that keeps bugs away
+                                sArgs(nField) = "@col" & Format(nField, "00000")
+                            Next
+                            'create dataadapter shortcut
+                            clsDataAdapter = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlDataAdapter")
+                            clsDataAdapter.SelectCommand = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                            'schema load command
+                            clsDataAdapter.SelectCommand.CommandText = "SELECT * FROM " & TableName & " WHERE 0=1"
+                            clsDataAdapter.SelectCommand.Connection = clsLocalConn
+                            'hard coded insert command
+                            clsDataAdapter.InsertCommand = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                            ' Three columns a, b, c give INSERT INTO T (`a`,`b`,`c`) VALUES (
+                            ' @col00000 , @col00001 , @col00002 ).
+                            clsDataAdapter.InsertCommand.CommandText = "INSERT INTO " & TableName & " (" & Join(sFields, ",") & ") VALUES ( " & Join(sArgs, " , ") & " )"
+                            clsDataAdapter.InsertCommand.Connection = clsLocalConn
+                            'create insert parameters
+                            For nField = 0 To clsReader.FieldCount - 1
+                                'Add name
+                                clsDataAdapter.InsertCommand.Parameters.Add(sArgs(nField), clsReader.GetFieldType(nField))
+                                'Adjust some settings
+                                clsDataAdapter.InsertCommand.Parameters(nField).IsNullable = True
+                                ' SourceColumn uses the source field name, so target column names
+                                ' must equal the source names for Update to bind values.
+                                clsDataAdapter.InsertCommand.Parameters(nField).SourceColumn = clsReader.GetName(nField)
+                            Next
+                            'load the data adapter from source table
+                            clsDataAdapter.Fill(clsLocalDataSet, TableName)
+
+                        Case ProviderType.MySQLDirect
+                            clsDataAdapter = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlDataAdapter")
+                            clsDataAdapter.SelectCommand = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
+                            clsDataAdapter.SelectCommand.CommandText = "SELECT * FROM " & TableName & " WHERE 0=1"
+                            clsDataAdapter.SelectCommand.Connection = clsLocalConn
+                            'load the data adapter from source table
+                            clsDataAdapter.Fill(clsLocalDataSet, TableName)
+                            'create command builder
+                            clsAdapters(0) = clsDataAdapter
+                            ' clsAdapters holds the constructor arguments, so the builder is bound
+                            ' to this adapter when it is created.
+                            clsCmdBuilder = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommandBuilder", True, System.Reflection.BindingFlags.Default, Nothing, clsAdapters, Nothing, Nothing)
+                    End Select
+                    'pushes first readed record
+                    Do
+                        clsLocalDataRow = clsLocalDataSet.Tables(0).NewRow
+                        'Populate new row
+                        For nField = 0 To clsReader.FieldCount - 1
+                            ' With this provider, nulls are written as DBNull.Value explicitly;
+                            ' the other providers copy the reader value as it is.
+                            If ProviderKind = ProviderType.dbProvider Then
+                                If clsReader.IsDBNull(nField) = True Then
+                                    clsLocalDataRow(nField) = System.DBNull.Value
+                                Else
+                                    clsLocalDataRow(nField) = clsReader(nField)
+                                End If
+                            Else
+                                clsLocalDataRow(nField) = clsReader(nField)
+                            End If
+                        Next
+                        clsLocalDataSet.Tables(0).Rows.Add(clsLocalDataRow)
+
+                        ' Update sends only rows in Added state and marks them unchanged when they
+                        ' succeed, so each pass inserts just the new row.
+                        clsDataAdapter.Update(clsLocalDataSet, TableName)
+
+                    Loop While clsReader.Read 'Notably, one read is already done
+                    clsReader.Close()
+
+                    clsDataAdapter = Nothing
+                    clsCmdBuilder = Nothing
+                End If
+
+                clsLocalConn.Close()
+                clsReader = Nothing
+                clsLocalCmd.Dispose()
+                clsLocalConn.Dispose()
+                clsRemoteConn.Close()
+                clsRemoteCmd.Dispose()
+                clsRemoteConn.Dispose()
+                StatusMessage = ""
+            Catch
+                ' Every failure, including an assembly that cannot be loaded, ends here with the
+                ' error number and description.
+                StatusMessage = "Error " & CStr(Err.Number) & ", " & Err.Description
+            End Try
+        End Sub
+    End Class
+End Class
