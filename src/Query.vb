@@ -16,6 +16,94 @@ Public NotInheritable Class Query
         MySQLDirect = 3
     End Enum
 
+    Public ProviderKind As ProviderType
+    Public ResultSetKind As ResultSetType
+    Public ClusterNodes() As tClusterNodeListType
+    ' The database where the node rows are gathered. It must hold the tables that the query
+    ' reads, since TableName is created from them.
+    Public SecondaryConnectionString As String
+    Public TableName As String
+    Public CommandTimeout As Int32
+    Public StatusMessage As String
+
+    ''' <summary>
+    ''' Runs sQuery on every node of ClusterNodes, gathers their rows in TableName on the secondary
+    ''' database and returns them re-aggregated, as an open DataReader (closing it closes its
+    ''' connection) or as a DataSet. Returns Nothing on failure; StatusMessage is empty on success.
+    ''' </summary>
+    Public Function Execute(ByVal sQuery As String) As Object
+        Dim clsConn As IDbConnection
+        Dim clsCmd As IDbCommand
+        Dim sEmptyQuery As String
+        Dim sResultQuery As String
+        Dim clsParts() As ParitionedQueryClass
+        Dim clsThreads() As System.Threading.Thread
+        Dim clsDataSet As DataSet
+        Dim nNode As Integer
+        Try
+            ' An unsupported keyword ends the run here, before any connection is opened.
+            sResultQuery = BuildEmptyResultQuery(sQuery, sEmptyQuery, TableName)
+            If Left(sResultQuery, 11) = "Error 9990," Then
+                StatusMessage = sResultQuery
+                Return Nothing
+            End If
+            Select Case ProviderKind
+                Case ProviderType.ODBCNET
+                    clsConn = Reflection.Assembly.Load("Microsoft.Data.Odbc").CreateInstance("Microsoft.Data.Odbc.OdbcConnection")
+                Case ProviderType.dbProvider
+                    clsConn = Reflection.Assembly.Load("dbProvider").CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlConnection")
+                Case ProviderType.MySQLDirect
+                    clsConn = Reflection.Assembly.Load("CoreLab.MySql").CreateInstance("CoreLab.MySql.MySqlConnection")
+            End Select
+            clsConn.ConnectionString = SecondaryConnectionString
+            clsConn.Open()
+            clsCmd = clsConn.CreateCommand()
+            clsCmd.CommandTimeout = CommandTimeout
+            clsCmd.CommandText = "DROP TABLE IF EXISTS " & TableName
+            clsCmd.ExecuteNonQuery()
+            clsCmd.CommandText = "CREATE TABLE " & TableName & " " & sEmptyQuery
+            clsCmd.ExecuteNonQuery()
+            'copy every node on its own thread
+            ReDim clsParts(UBound(ClusterNodes))
+            ReDim clsThreads(UBound(ClusterNodes))
+            For nNode = 0 To UBound(ClusterNodes)
+                clsParts(nNode) = New ParitionedQueryClass
+                clsParts(nNode).ProviderKind = ProviderKind
+                clsParts(nNode).SourceQuery = sQuery
+                clsParts(nNode).PrimaryConnectionString = ClusterNodes(nNode)._sConnectionString
+                clsParts(nNode).SecondaryConnectionString = SecondaryConnectionString
+                clsParts(nNode).TableName = TableName
+                clsParts(nNode).CommandTimeout = CommandTimeout
+                clsThreads(nNode) = New System.Threading.Thread(AddressOf clsParts(nNode).FillResults)
+                clsThreads(nNode).Start()
+            Next
+            For nNode = 0 To UBound(ClusterNodes)
+                clsThreads(nNode).Join()
+            Next
+            For nNode = 0 To UBound(ClusterNodes)
+                If clsParts(nNode).StatusMessage <> "" Then
+                    clsConn.Close()
+                    StatusMessage = clsParts(nNode).StatusMessage & " (server " & ClusterNodes(nNode)._sServer & ", database " & ClusterNodes(nNode)._sDatabase & ")"
+                    Return Nothing
+                End If
+            Next
+            're-aggregate the gathered rows
+            clsCmd.CommandText = sResultQuery
+            If ResultSetKind = ResultSetType.DataReader Then
+                Execute = clsCmd.ExecuteReader(CommandBehavior.CloseConnection)
+            Else
+                clsDataSet = New DataSet
+                clsDataSet.Load(clsCmd.ExecuteReader(), LoadOption.OverwriteChanges, TableName)
+                clsConn.Close()
+                Execute = clsDataSet
+            End If
+            StatusMessage = ""
+        Catch
+            StatusMessage = "Error " & CStr(Err.Number) & ", " & Err.Description
+            Execute = Nothing
+        End Try
+    End Function
+
     ''' <summary>
     ''' Set the public fields, call FillResults, then check StatusMessage, which is empty on
     ''' success.

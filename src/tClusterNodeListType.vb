@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One entry with a server, a database and its connection string.
 ''' </summary>
-Structure tClusterNodeListType
+Public Structure tClusterNodeListType
 	Public _sServer As String
 	Public _sDatabase As String
 	Public _sConnectionString As String
