@@ -100,7 +100,6 @@ Public NotInheritable Class Query
             StatusMessage = ""
         Catch
             StatusMessage = "Error " & CStr(Err.Number) & ", " & Err.Description
-            Execute = Nothing
         End Try
     End Function
 
