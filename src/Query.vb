@@ -100,6 +100,7 @@ Public NotInheritable Class Query
             StatusMessage = ""
         Catch
             StatusMessage = "Error " & CStr(Err.Number) & ", " & Err.Description
+            If Not clsConn Is Nothing Then clsConn.Close()
         End Try
     End Function
 
@@ -281,8 +282,13 @@ Public NotInheritable Class Query
                 StatusMessage = ""
             Catch
                 ' Every failure, including an assembly that cannot be loaded, ends here with the
-                ' error number and description.
+                ' error number and description, and what it opened is closed.
                 StatusMessage = "Error " & CStr(Err.Number) & ", " & Err.Description
+                If Not clsReader Is Nothing Then clsReader.Close()
+                If Not clsLocalCmd Is Nothing Then clsLocalCmd.Dispose()
+                If Not clsLocalConn Is Nothing Then clsLocalConn.Close()
+                If Not clsRemoteCmd Is Nothing Then clsRemoteCmd.Dispose()
+                If Not clsRemoteConn Is Nothing Then clsRemoteConn.Close()
             End Try
         End Sub
     End Class

@@ -14,19 +14,19 @@ Module SqlQueryRewriter
 		Dim idx As Integer
 		Dim parts(1) As String
 		Dim buffer As New System.Text.StringBuilder
-		Dim inParens As Boolean
+		Dim parenDepth As Integer
 		Dim inQuotes As Boolean
 		Dim i As Integer
 		
 		buffer.Append(columnList)
 		
-		inParens = False
+		parenDepth = 0
 		inQuotes = False
 		For i = 0 To buffer.Length - 1
-			If (buffer.Chars(i) = "(") Then
-				inParens = True
-			ElseIf (buffer.Chars(i) = ")") Then 
-				inParens = False
+			If (buffer.Chars(i) = "(" And inQuotes = False) Then
+				parenDepth = parenDepth + 1
+			ElseIf (buffer.Chars(i) = ")" And inQuotes = False) Then 
+				parenDepth = parenDepth - 1
 			ElseIf (buffer.Chars(i) = """" Or buffer.Chars(i) = "'") Then 
 				If inQuotes = True Then
 					inQuotes = False
@@ -35,7 +35,7 @@ Module SqlQueryRewriter
 				End If
 			End If
 			
-			If (buffer.Chars(i) = "," And (inParens = True Or inQuotes = True)) Then 
+			If (buffer.Chars(i) = "," And (parenDepth > 0 Or inQuotes = True)) Then 
 				' Commas inside parentheses or quotes become tabs, so the Split below breaks only
 				' on top-level commas. They are turned back into commas right after.
 				' BuildEmptyResultQuery turns real tabs into spaces beforehand, so no tab can be
@@ -81,19 +81,19 @@ Module SqlQueryRewriter
 		
 		Dim idx As Integer
 		Dim buffer As New System.Text.StringBuilder
-		Dim inParens As Boolean
+		Dim parenDepth As Integer
 		Dim inQuotes As Boolean
 		Dim i As Integer
 		
 		buffer.Append(list)
 		
-		inParens = False
+		parenDepth = 0
 		inQuotes = False
 		For i = 0 To buffer.Length - 1
-			If (buffer.Chars(i) = "(") Then
-				inParens = True
-			ElseIf (buffer.Chars(i) = ")") Then 
-				inParens = False
+			If (buffer.Chars(i) = "(" And inQuotes = False) Then
+				parenDepth = parenDepth + 1
+			ElseIf (buffer.Chars(i) = ")" And inQuotes = False) Then 
+				parenDepth = parenDepth - 1
 			ElseIf (buffer.Chars(i) = """" Or buffer.Chars(i) = "'") Then 
 				If inQuotes = True Then
 					inQuotes = False
@@ -102,7 +102,7 @@ Module SqlQueryRewriter
 				End If
 			End If
 			
-			If (buffer.Chars(i) = "," And (inParens = True Or inQuotes = True)) Then 
+			If (buffer.Chars(i) = "," And (parenDepth > 0 Or inQuotes = True)) Then 
 				buffer.Chars(i) = Chr(9) 'Replace with Tab
 			End If
 		Next 
@@ -215,7 +215,7 @@ Module SqlQueryRewriter
 		unsupported = New String() {"AVG(", "STD(", "STD_DEV(", "BIT_OR(", "BIT_AND(", "UNION "}
 		
 		'skippable is for keywords that can be skipped:
-		skippable = New String() {"STRAIGHT_JOIN ", "SQL_SMALL_RESULT ", "SQL_BIG_RESULT ", "SQL_BUFFER_RESULT ", "SQL_CACHE ", "SQL_NO_CACHE ", "SQL_CALC_FOUND_ROWS ", "HIGH_PRIORITY "}
+		skippable = New String() {" STRAIGHT_JOIN ", " SQL_SMALL_RESULT ", " SQL_BIG_RESULT ", " SQL_BUFFER_RESULT ", " SQL_CACHE ", " SQL_NO_CACHE ", " SQL_CALC_FOUND_ROWS ", " HIGH_PRIORITY "}
 		
 		buffer.Append(query)
 		
@@ -236,32 +236,32 @@ Module SqlQueryRewriter
 		
 		'Remove specific keywords:
 		buffer.Replace(Chr(9), " ")
-		' Tabs and line breaks become spaces so a keyword followed by a line break still matches
-		' the "KEYWORD " searches below.
+		' Tabs and line breaks become spaces so a keyword next to a line break still matches
+		' the " KEYWORD " searches below, which find whole words only.
 		buffer.Replace(Chr(10), " ")
 		buffer.Replace(Chr(13), " ")
-		pos = InStr(buffer.ToString, "DISTINCTROW ", CompareMethod.Text)
+		pos = InStr(buffer.ToString, " DISTINCTROW ", CompareMethod.Text)
 		If pos > 0 Then
 			' InStr is 1-based and ignores case, while StringBuilder.Replace is 0-based and
 			' case-sensitive. Copying the text as written lets Replace find it; it removes every
 			' occurrence of that exact text.
-			matched = buffer.ToString(pos - 1, Len("DISTINCTROW "))
+			matched = buffer.ToString(pos - 1, Len(" DISTINCTROW "))
 			buffer.Replace(matched, " ")
 			isDistinctRow = True
 		Else
 			isDistinctRow = False
 		End If
-		pos = InStr(buffer.ToString, "DISTINCT ", CompareMethod.Text)
+		pos = InStr(buffer.ToString, " DISTINCT ", CompareMethod.Text)
 		If pos > 0 Then
-			matched = buffer.ToString(pos - 1, Len("DISTINCT "))
+			matched = buffer.ToString(pos - 1, Len(" DISTINCT "))
 			buffer.Replace(matched, " ")
 			isDistinct = True
 		Else
 			isDistinct = False
 		End If
-		pos = InStr(buffer.ToString, "ALL ", CompareMethod.Text)
+		pos = InStr(buffer.ToString, " ALL ", CompareMethod.Text)
 		If pos > 0 Then
-			matched = buffer.ToString(pos - 1, Len("ALL "))
+			matched = buffer.ToString(pos - 1, Len(" ALL "))
 			buffer.Replace(matched, " ")
 			isAll = True
 		Else
@@ -306,6 +306,8 @@ Module SqlQueryRewriter
 			fromClause = Trim(Mid(sql, fromPos + 5, wherePos - fromPos - 5 - 1))
 		ElseIf groupPos > 0 Then 
 			fromClause = Trim(Mid(sql, fromPos + 5, groupPos - fromPos - 5 - 1))
+		ElseIf havingPos > 0 Then 
+			fromClause = Trim(Mid(sql, fromPos + 5, havingPos - fromPos - 5 - 1))
 		ElseIf orderPos > 0 Then 
 			fromClause = Trim(Mid(sql, fromPos + 5, orderPos - fromPos - 5 - 1))
 		ElseIf limitPos > 0 Then 

@@ -19,6 +19,7 @@ Public Class QueryTests
             For Each sDatabase In {"mypq_node1", "mypq_node2", "mypq_local"}
                 Call New MySqlCommand("DROP DATABASE IF EXISTS " & sDatabase & "; CREATE DATABASE " & sDatabase & "; CREATE TABLE " & sDatabase & ".sales (region VARCHAR(10), amount INT)", clsConn).ExecuteNonQuery()
             Next
+            Call New MySqlCommand("DROP DATABASE IF EXISTS mypq_empty; CREATE DATABASE mypq_empty", clsConn).ExecuteNonQuery()
             For Each sRow In sNodeRows
                 Dim sFields() As String = sRow.Split(" "c)
                 Dim clsCmd As New MySqlCommand("INSERT INTO " & sFields(0) & ".sales VALUES (@region, @amount)", clsConn)
@@ -87,11 +88,33 @@ Public Class QueryTests
         Assert.Equal("Error 9990, Unsupported SQL Keyword Used: AVG", clsQuery.StatusMessage)
     End Sub
 
-    <Fact>
-    Public Sub ReportsTheNodeThatFails()
-        Dim clsQuery As Query = NewQuery(Query.ProviderType.MySQLDirect, Query.ResultSetType.DataSet, "mypq_local", "mypq_node1", "mypq_missing")
+    ' A node that cannot be reached, a node without the table sales (mypq_empty), and a secondary
+    ' database without it: each failure is reported, and no connection to mypq_empty stays open.
+    <Theory>
+    <InlineData("mypq_local", "mypq_missing")>
+    <InlineData("mypq_local", "mypq_empty")>
+    <InlineData("mypq_empty", "mypq_node2")>
+    Public Sub ReportsTheNodeThatFails(ByVal sSecondary As String, ByVal sNode As String)
+        Dim clsQuery As Query = NewQuery(Query.ProviderType.MySQLDirect, Query.ResultSetType.DataSet, sSecondary, "mypq_node1", sNode)
         Assert.Null(clsQuery.Execute(sGrouped))
         Assert.StartsWith("Error ", clsQuery.StatusMessage)
-        Assert.EndsWith("(server " & sHost & ", database mypq_missing)", clsQuery.StatusMessage)
+        Assert.EndsWith(If(sSecondary = "mypq_local", "(server " & sHost & ", database " & sNode & ")", "doesn't exist"), clsQuery.StatusMessage)
+        Assert.Equal(0, OpenConnections("mypq_empty"))
     End Sub
+
+    ' The server's connections to sDatabase, once the pool has closed its idle ones.
+    Private Shared Function OpenConnections(ByVal sDatabase As String) As Long
+        MySqlConnection.ClearAllPools()
+        Using clsConn As New MySqlConnection(sLogin)
+            clsConn.Open()
+            Dim clsCmd As New MySqlCommand("SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE DB = @db", clsConn)
+            clsCmd.Parameters.AddWithValue("@db", sDatabase)
+            ' A closed connection leaves the list a moment later.
+            For nTry = 1 To 50
+                OpenConnections = clsCmd.ExecuteScalar()
+                If OpenConnections = 0 Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+        End Using
+    End Function
 End Class

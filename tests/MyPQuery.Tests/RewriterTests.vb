@@ -21,6 +21,8 @@ Public Class RewriterTests
     <InlineData("select all high_priority STRAIGHT_JOIN SQL_CALC_FOUND_ROWS" & vbLf & "region from sales", "SELECT ALL `region` AS `region` FROM res ")>
     <InlineData("SELECT region INTO OUTFILE '/tmp/x' FROM sales", "SELECT `region` AS `region` INTO OUTFILE '/tmp/x' FROM res ")>
     <InlineData("SELECT CONCAT(region, ',', amount) AS label, 'a,b' FROM sales", "SELECT `label` AS `label`,`'a,b'` AS `'a,b'` FROM res ")>
+    <InlineData("SELECT CONCAT(UPPER(region), '-', amount) AS label FROM sales GROUP BY CONCAT(UPPER(region), '-', amount)", "SELECT `label` AS `label` FROM res GROUP BY `label` ")>
+    <InlineData("SELECT small + indistinct AS n FROM sales", "SELECT `n` AS `n` FROM res ")>
     Public Sub KeepsOrDropsKeywordsAndSplitsOnlyTopLevelCommas(ByVal sQuery As String, ByVal sExpected As String)
         Assert.Equal(sExpected, Rewrite(sQuery, ""))
     End Sub
