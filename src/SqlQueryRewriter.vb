@@ -40,7 +40,7 @@ Module SqlQueryRewriter
 				' on top-level commas. They are turned back into commas right after.
 				' BuildEmptyResultQuery turns real tabs into spaces beforehand, so no tab can be
 				' mistaken for a placeholder.
-				buffer.Chars(i) = Chr(9) 'Replace with Tab
+				buffer.Chars(i) = vbTab
 			End If
 		Next 
 		
@@ -49,7 +49,7 @@ Module SqlQueryRewriter
 		
 		For idx = 0 To UBound(columns)
 			
-			columns(idx) = Replace(columns(idx), Chr(9), ",")
+			columns(idx) = Replace(columns(idx), vbTab, ",")
 			' The " as " split ignores case. Only a single " as " counts as an alias; otherwise
 			' the item is treated as having none.
 			parts = Split(columns(idx), " as ", - 1, CompareMethod.Text)
@@ -103,14 +103,14 @@ Module SqlQueryRewriter
 			End If
 			
 			If (buffer.Chars(i) = "," And (parenDepth > 0 Or inQuotes = True)) Then 
-				buffer.Chars(i) = Chr(9) 'Replace with Tab
+				buffer.Chars(i) = vbTab
 			End If
 		Next 
 		
 		items = Split(buffer.ToString, ",")
 		
 		For idx = 0 To UBound(items)
-			items(idx) = Replace(items(idx), Chr(9), ",")
+			items(idx) = Replace(items(idx), vbTab, ",")
 			items(idx) = Trim(items(idx))
 		Next 
 		
@@ -235,11 +235,11 @@ Module SqlQueryRewriter
 		End If
 		
 		'Remove specific keywords:
-		buffer.Replace(Chr(9), " ")
+		buffer.Replace(vbTab, " ")
 		' Tabs and line breaks become spaces so a keyword next to a line break still matches
 		' the " KEYWORD " searches below, which find whole words only.
-		buffer.Replace(Chr(10), " ")
-		buffer.Replace(Chr(13), " ")
+		buffer.Replace(vbLf, " ")
+		buffer.Replace(vbCr, " ")
 		pos = InStr(buffer.ToString, " DISTINCTROW ", CompareMethod.Text)
 		If pos > 0 Then
 			' InStr is 1-based and ignores case, while StringBuilder.Replace is 0-based and
