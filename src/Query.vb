@@ -117,7 +117,7 @@ Public NotInheritable Class Query
         Public CommandTimeout As Int32
         Public StatusMessage As String
         Public Sub FillResults()
-            Dim sProviderNETAssembly As Reflection.Assembly
+            Dim clsProviderNETAssembly As Reflection.Assembly
             Dim clsLocalConn As IDbConnection
             Dim clsRemoteConn As IDbConnection
             Dim clsLocalCmd As IDbCommand
@@ -139,23 +139,23 @@ Public NotInheritable Class Query
                 ' fails and the Catch block sets the status text.
                 Select Case ProviderKind
                     Case ProviderType.ODBCNET
-                        sProviderNETAssembly = Reflection.Assembly.Load("Microsoft.Data.Odbc")
-                        clsLocalConn = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcConnection")
-                        clsLocalCmd = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
-                        clsRemoteConn = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcConnection")
-                        clsRemoteCmd = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
+                        clsProviderNETAssembly = Reflection.Assembly.Load("Microsoft.Data.Odbc")
+                        clsLocalConn = clsProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcConnection")
+                        clsLocalCmd = clsProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
+                        clsRemoteConn = clsProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcConnection")
+                        clsRemoteCmd = clsProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
                     Case ProviderType.dbProvider
-                        sProviderNETAssembly = Reflection.Assembly.Load("dbProvider")
-                        clsLocalConn = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlConnection")
-                        clsLocalCmd = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
-                        clsRemoteConn = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlConnection")
-                        clsRemoteCmd = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                        clsProviderNETAssembly = Reflection.Assembly.Load("dbProvider")
+                        clsLocalConn = clsProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlConnection")
+                        clsLocalCmd = clsProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                        clsRemoteConn = clsProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlConnection")
+                        clsRemoteCmd = clsProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
                     Case ProviderType.MySQLDirect
-                        sProviderNETAssembly = Reflection.Assembly.Load("CoreLab.MySql")
-                        clsLocalConn = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlConnection")
-                        clsLocalCmd = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
-                        clsRemoteConn = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlConnection")
-                        clsRemoteCmd = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
+                        clsProviderNETAssembly = Reflection.Assembly.Load("CoreLab.MySql")
+                        clsLocalConn = clsProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlConnection")
+                        clsLocalCmd = clsProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
+                        clsRemoteConn = clsProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlConnection")
+                        clsRemoteCmd = clsProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
                 End Select
                 'Remote source
                 clsRemoteConn.ConnectionString = PrimaryConnectionString
@@ -178,8 +178,8 @@ Public NotInheritable Class Query
                     'create DataAdapter, CommandBuilder and DataSet shortcut
                     Select Case ProviderKind
                         Case ProviderType.ODBCNET
-                            clsDataAdapter = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcDataAdapter")
-                            clsDataAdapter.SelectCommand = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
+                            clsDataAdapter = clsProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcDataAdapter")
+                            clsDataAdapter.SelectCommand = clsProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommand")
                             ' WHERE 0=1 returns no rows but loads the target table's columns into
                             ' the DataSet, so Tables(0) has the target's layout.
                             clsDataAdapter.SelectCommand.CommandText = "SELECT * FROM " & TableName & " WHERE 0=1"
@@ -187,7 +187,7 @@ Public NotInheritable Class Query
                             'load the data adapter from source table
                             clsDataAdapter.Fill(clsLocalDataSet, TableName)
                             'create command builder
-                            clsCmdBuilder = sProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommandBuilder")
+                            clsCmdBuilder = clsProviderNETAssembly.CreateInstance("Microsoft.Data.Odbc.OdbcCommandBuilder")
                             ' The builder must stay attached to the adapter until the last Update,
                             ' since it supplies the INSERT command.
                             clsCmdBuilder.DataAdapter = clsDataAdapter
@@ -205,13 +205,13 @@ Public NotInheritable Class Query
                                 sArgs(nField) = "@col" & Format(nField, "00000")
                             Next
                             'create dataadapter shortcut
-                            clsDataAdapter = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlDataAdapter")
-                            clsDataAdapter.SelectCommand = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                            clsDataAdapter = clsProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlDataAdapter")
+                            clsDataAdapter.SelectCommand = clsProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
                             'schema load command
                             clsDataAdapter.SelectCommand.CommandText = "SELECT * FROM " & TableName & " WHERE 0=1"
                             clsDataAdapter.SelectCommand.Connection = clsLocalConn
                             'hard coded insert command
-                            clsDataAdapter.InsertCommand = sProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
+                            clsDataAdapter.InsertCommand = clsProviderNETAssembly.CreateInstance("eInfoDesigns.dbProvider.MySqlClient.MySqlCommand")
                             ' Three columns a, b, c give INSERT INTO T (`a`,`b`,`c`) VALUES (
                             ' @col00000 , @col00001 , @col00002 ).
                             clsDataAdapter.InsertCommand.CommandText = "INSERT INTO " & TableName & " (" & Join(sFields, ",") & ") VALUES ( " & Join(sArgs, " , ") & " )"
@@ -230,8 +230,8 @@ Public NotInheritable Class Query
                             clsDataAdapter.Fill(clsLocalDataSet, TableName)
 
                         Case ProviderType.MySQLDirect
-                            clsDataAdapter = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlDataAdapter")
-                            clsDataAdapter.SelectCommand = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
+                            clsDataAdapter = clsProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlDataAdapter")
+                            clsDataAdapter.SelectCommand = clsProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommand")
                             clsDataAdapter.SelectCommand.CommandText = "SELECT * FROM " & TableName & " WHERE 0=1"
                             clsDataAdapter.SelectCommand.Connection = clsLocalConn
                             'load the data adapter from source table
@@ -240,7 +240,7 @@ Public NotInheritable Class Query
                             clsAdapters(0) = clsDataAdapter
                             ' clsAdapters holds the constructor arguments, so the builder is bound
                             ' to this adapter when it is created.
-                            clsCmdBuilder = sProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommandBuilder", True, System.Reflection.BindingFlags.Default, Nothing, clsAdapters, Nothing, Nothing)
+                            clsCmdBuilder = clsProviderNETAssembly.CreateInstance("CoreLab.MySql.MySqlCommandBuilder", True, System.Reflection.BindingFlags.Default, Nothing, clsAdapters, Nothing, Nothing)
                     End Select
                     'pushes first readed record
                     Do
